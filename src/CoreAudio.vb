@@ -128,8 +128,8 @@ Public Class CoreAudio
 
             Dim result As Boolean = False
 
-            ' DeviceSound has no case here, so the default output is left as it is.
-            ' AudioRepeater.Start then only kills the helpers.
+            ' DeviceSound is the same mode as Microphone, so it makes the real output the
+            ' default. AudioRepeater.Start then only kills the helpers.
             Select Case RecordFrom
                 Case Global.EvneTia.EvneTia.RecordFrom.SystemSound
                     result = DefaultDevice.toVirtualPlaybackDevice(PlaybackDevice)

@@ -15,6 +15,8 @@ Public Enum RecordFrom
     SystemSound
     DeviceSound
     BothSystemAndDevice
+    Microphone = DeviceSound
+    SystemSoundAndMicrophone = BothSystemAndDevice
 End Enum
 
 Public Enum DeviceType
