@@ -834,7 +834,7 @@ Public Class CoreAudio
         ''' </summary>
         Private Shared Function getXPDefaultDeviceUseWaveLib() As String
             Log("[DefaultDevice] [getDefaultPlaybackDevice] Use WaveLib")
-            Dim mixer As New Mixer(MixerType.Recording)
+            Dim mixer As New Mixer(MixerType.Playback)
             Dim cnt As Integer = mixer.Devices.Count
             If (cnt > 0) Then
                 Dim id As Integer = mixer.DeviceIdDefault
@@ -864,7 +864,7 @@ Public Class CoreAudio
 
             If File.Exists(EndPointControllerName) AndAlso File.Exists(msvcr100dName) Then
 
-                Dim p As New Process
+                Using p As New Process
 
                 With p
                     With .StartInfo
@@ -877,9 +877,9 @@ Public Class CoreAudio
                     End With
 
                     ' create a new ArrayList object that will hold the output 
-                    arrayOutputDataHandler = New ArrayList
-                    ' Standard output and standard error go into the same list, and lines from
-                    ' the two streams may interleave.
+                    arrayOutputDataHandler = ArrayList.Synchronized(New ArrayList)
+                    ' Standard output and standard error go into the same synchronised list, and
+                    ' lines from the two streams may interleave.
                     AddHandler .OutputDataReceived, AddressOf OutputDataHandler
                     AddHandler .ErrorDataReceived, AddressOf OutputDataHandler
 
@@ -912,6 +912,7 @@ Public Class CoreAudio
                         Return ""
                     End If
                 End With
+                End Using
 
 
             End If
@@ -946,10 +947,11 @@ Public Class CoreAudio
 
                 If isXP Then
                     Try
-                        ' The key is opened only to test that it exists; the value is read by
-                        ' its full path.
+                        ' The key is opened only to test that it exists, and closed at once; the
+                        ' value is read by its full path.
                         Dim xpRegKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Multimedia\Sound Mapper")
                         If (Not xpRegKey Is Nothing) Then
+                            xpRegKey.Close()
                             defaultDeviceName = My.Computer.Registry.GetValue(xpRegisterKeySoundMapper, xpRegisterKeyNamePlayback, "")
                             If defaultDeviceName = "" Then
                                 defaultDeviceName = getXPDefaultDeviceUseWaveLib()

@@ -43,9 +43,11 @@ Public Class DeviceTests
     <Fact>
     Public Sub GetDefaultPlaybackDeviceOnXPReadsTheSoundMapperOrElseTheMixer()
         CoreAudio.isXP = True
-        Mixer.Devices.Clear()
-        Mixer.Devices.AddRange({"Speakers (A)", "Speakers (B)"})
-        Mixer.DeviceIdDefault = 1
+        Mixer.DevicesOf(MixerType.Playback).Clear()
+        Mixer.DevicesOf(MixerType.Playback).AddRange({"Speakers (A)", "Speakers (B)"})
+        Mixer.DeviceIdDefaultOf(MixerType.Playback) = 1
+        Mixer.DevicesOf(MixerType.Recording).Clear()
+        Mixer.DevicesOf(MixerType.Recording).AddRange({"Microphone (A)", "Line In (B)"})
 
         ' The key is missing: the mixer's default is taken and written to the key.
         Assert.Equal("Speakers (B)", CoreAudio.DefaultDevice.getDefaultPlaybackDevice())
