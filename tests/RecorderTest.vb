@@ -17,6 +17,13 @@ Public MustInherit Class RecorderTest
     Protected ReadOnly Recorder As AudioSoundRecorder.AudioSoundRecorder = Example.Program.LoadRecorder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "devices.txt"))
 
     Public Sub New()
+        ResetMachine()
+    End Sub
+
+    ''' <summary>
+    ''' Back to the test folder and the newer-Windows path, with no Sound Mapper key.
+    ''' </summary>
+    Private Shared Sub ResetMachine()
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         CoreAudio.isXP = False
         Registry.CurrentUser.DeleteSubKeyTree(SoundMapper, False)
@@ -49,9 +56,7 @@ Public MustInherit Class RecorderTest
 
     Public Sub Dispose() Implements IDisposable.Dispose
         CoreAudio.AudioRepeater.killProcess()
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
-        CoreAudio.isXP = False
-        Registry.CurrentUser.DeleteSubKeyTree(SoundMapper, False)
+        ResetMachine()
         File.Delete(LogFile)
     End Sub
 
