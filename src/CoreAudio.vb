@@ -221,16 +221,15 @@ Public Class CoreAudio
                 For Each device As String In fromDevices
                     If device = fullName Then Return
 
-                    Dim _tdevice As String = device.Replace("(", "|").Replace(")", "|")
                     ' Trimming the outer "|" keeps a trailing ")" from giving an empty last
                     ' piece. Names without parentheses have no "|" left and are skipped.
-                    Dim tdevice As String = _tdevice.Trim("|".ToCharArray())
+                    Dim tdevice As String = device.Replace("(", "|").Replace(")", "|").Trim("|".ToCharArray())
 
                     If tdevice.Contains("|") Then
                         Dim splits() As String = tdevice.Split("|".ToCharArray())
                         If splits.Length >= 2 Then
-                            Dim tdescription As String = splits(0).ToString().Trim()
-                            Dim tsoundCard As String = splits(1).ToString().Trim()
+                            Dim tdescription As String = splits(0).Trim()
+                            Dim tsoundCard As String = splits(1).Trim()
 
                             If tdescription.Length = description.Length AndAlso tsoundCard.Length = soundCard.Length Then
                                 Dim t1 As String = Tools.RemoveAllNonAlphanumeric(soundCard)
@@ -337,7 +336,7 @@ Public Class CoreAudio
                 ' Enum must run before CountGet and DescGet. Only active endpoints are listed,
                 ' and the indices stored below are the IDs later passed to DefaultSet, so they
                 ' are valid only for this enumeration.
-                Dim asrres As AudioSoundRecorder.enumErrorCodes = ASR.CoreAudioDevices.Enum(AudioSoundRecorder.enumCoreAudioDeviceStates.ASRCAD_ACTIVE)
+                ASR.CoreAudioDevices.Enum(AudioSoundRecorder.enumCoreAudioDeviceStates.ASRCAD_ACTIVE)
                 ASR.CoreAudioDevices.CountGet(AudioSoundRecorder.enumCoreAudioDataFlows.ASRCAF_PLAYBACK, asrcount)
 
                 If asrcount > 0 Then
@@ -789,7 +788,7 @@ Public Class CoreAudio
                     If errMsg = "" Then
                         Log("[AudioRepeater] [Start] Success => True")
                     Else
-                        Log("[AudioRepeater] [Start] Success => " & errMsg.ToString)
+                        Log("[AudioRepeater] [Start] Success => " & errMsg)
                     End If
 
                     If errMsg = "" Then
@@ -927,7 +926,7 @@ Public Class CoreAudio
         Private Shared Sub OutputDataHandler(ByVal sendingProcess As Object, ByVal outLine As DataReceivedEventArgs)
             Try
                 If Not String.IsNullOrEmpty(outLine.Data) Then
-                    Dim line As String = outLine.Data.ToString.Trim()
+                    Dim line As String = outLine.Data.Trim()
                     arrayOutputDataHandler.Add(line)
 
                     Log("[getWin7DefaultDeviceUseEndPointController]->[OutputDataHandler] => " & line)
@@ -979,15 +978,13 @@ Public Class CoreAudio
 
                 Else
 
-                    Dim indexInt As Integer
-                    Dim indexShort As Short = 0
+                    Dim defaultIndex As Integer
                     Dim defaultDeviceFullName As String
 
                     ' 1 MMDeviceEnumerator.GetDefaultAudioEndpoint ( eRender,  eMultimedia, &defaultDevice)
-                    Call ASR.CoreAudioDevices.DefaultGet(AudioSoundRecorder.enumCoreAudioDataFlows.ASRCAF_PLAYBACK, AudioSoundRecorder.enumCoreAudioRoles.ASRCAR_MULTIMEDIA, indexInt)
-                    indexShort = indexInt
+                    Call ASR.CoreAudioDevices.DefaultGet(AudioSoundRecorder.enumCoreAudioDataFlows.ASRCAF_PLAYBACK, AudioSoundRecorder.enumCoreAudioRoles.ASRCAR_MULTIMEDIA, defaultIndex)
 
-                    defaultDeviceFullName = ASR.CoreAudioDevices.DescGet(AudioSoundRecorder.enumCoreAudioDataFlows.ASRCAF_PLAYBACK, indexShort, AudioSoundRecorder.enumCoreAudioDeviceNames.ASRCADN_NAME).Trim()
+                    defaultDeviceFullName = ASR.CoreAudioDevices.DescGet(AudioSoundRecorder.enumCoreAudioDataFlows.ASRCAF_PLAYBACK, defaultIndex, AudioSoundRecorder.enumCoreAudioDeviceNames.ASRCADN_NAME).Trim()
 
                     ' An empty Core Audio name falls back to the endpoint helper process.
                     If defaultDeviceFullName <> "" Then
