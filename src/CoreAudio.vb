@@ -232,9 +232,9 @@ Public Class CoreAudio
                             Dim tsoundCard As String = splits(1).Trim()
 
                             If tdescription.Length = description.Length AndAlso tsoundCard.Length = soundCard.Length Then
-                                Dim t1 As String = Tools.RemoveAllNonAlphanumeric(soundCard)
-                                Dim t2 As String = Tools.RemoveAllNonAlphanumeric(tdevice)
-                                If t2.Contains(t1) Then
+                                Dim soundCardAlphanumerics As String = Tools.RemoveAllNonAlphanumeric(soundCard)
+                                Dim deviceAlphanumerics As String = Tools.RemoveAllNonAlphanumeric(tdevice)
+                                If deviceAlphanumerics.Contains(soundCardAlphanumerics) Then
                                     fullName = device
                                     soundCard = tsoundCard
                                     description = tdescription
@@ -484,10 +484,10 @@ Public Class CoreAudio
                                                 ' If ")" comes before the last "(", the length is
                                                 ' negative, Substring throws, and both fields keep
                                                 ' the full name.
-                                                Dim indexI As Integer = .FullName.LastIndexOf("(") + 1
-                                                Dim lengthL As Integer = (.FullName.LastIndexOf(")") - indexI)
+                                                Dim soundCardStart As Integer = .FullName.LastIndexOf("(") + 1
+                                                Dim soundCardLength As Integer = (.FullName.LastIndexOf(")") - soundCardStart)
 
-                                                .SoundCard = .FullName.Substring(indexI, lengthL).Trim
+                                                .SoundCard = .FullName.Substring(soundCardStart, soundCardLength).Trim
                                                 .Description = .FullName.Replace(String.Format("({0})", .SoundCard), "").Trim()
                                             End If
 
@@ -734,32 +734,32 @@ Public Class CoreAudio
 
                 Select Case RecordFrom
                     Case Global.EvneTia.EvneTia.RecordFrom.SystemSound
-                        Dim l1() As Process = Process.GetProcessesByName(ZenvitorAudioRepeater)
+                        Dim runningHelpers() As Process = Process.GetProcessesByName(ZenvitorAudioRepeater)
 
                         ' A restart happens only when the command line changed or not exactly
                         ' one helper is running. With the same settings and one live process,
                         ' nothing is launched and the existing helper keeps running.
-                        If _args_SystemSound <> lastArgs Or l1.Length <> 1 Then
+                        If _args_SystemSound <> lastArgs Or runningHelpers.Length <> 1 Then
                             killProcess()
 
                             Log("[AudioRepeater] [Start] Args_SystemSound => " & _args_SystemSound)
                             ' Shell starts the process hidden and returns its ID. If the file
                             ' cannot be started, it throws, and Start returns False.
-                            Dim proId2 As Integer = Shell(_args_SystemSound, AppWinStyle.Hide)
+                            Dim proId As Integer = Shell(_args_SystemSound, AppWinStyle.Hide)
 
-                            Log("[AudioRepeater] [Start] proID => " & proId2.ToString)
+                            Log("[AudioRepeater] [Start] proID => " & proId.ToString)
 
                             lastArgs = _args_SystemSound
                         End If
 
                     Case Global.EvneTia.EvneTia.RecordFrom.SystemSoundAndMicrophone
-                        Dim l2() As Process = Process.GetProcessesByName(ZenvitorAudioRepeater)
+                        Dim runningHelpers() As Process = Process.GetProcessesByName(ZenvitorAudioRepeater)
 
                         ' The cached value is both command lines joined, so moving from
                         ' SystemSound to this mode always differs and restarts. Exactly two
                         ' helper processes are expected, otherwise all are killed and
                         ' relaunched.
-                        If _args_SystemSound & _args_Microphone <> lastArgs Or l2.Length <> 2 Then
+                        If _args_SystemSound & _args_Microphone <> lastArgs Or runningHelpers.Length <> 2 Then
                             killProcess()
 
                             Log("[AudioRepeater] [Start] Args_SystemSound => " & _args_SystemSound)
@@ -825,7 +825,7 @@ Public Class CoreAudio
         ''' <summary>
         ''' Replaced on each call and filled from the output event handlers.
         ''' </summary>
-        Private Shared arrayOutputDataHandler As ArrayList = Nothing
+        Private Shared outputLines As ArrayList = Nothing
 
         ''' <summary>
         ''' Returns "" when there are no mixer devices, otherwise the entry at the mixer's
@@ -876,7 +876,7 @@ Public Class CoreAudio
                     End With
 
                     ' create a new ArrayList object that will hold the output 
-                    arrayOutputDataHandler = ArrayList.Synchronized(New ArrayList)
+                    outputLines = ArrayList.Synchronized(New ArrayList)
                     ' Standard output and standard error go into the same synchronised list, and
                     ' lines from the two streams may interleave.
                     AddHandler .OutputDataReceived, AddressOf OutputDataHandler
@@ -893,8 +893,8 @@ Public Class CoreAudio
                     ' the loop below reads it.
                     .WaitForExit()
 
-                    If Not arrayOutputDataHandler Is Nothing AndAlso arrayOutputDataHandler.Count > 0 Then
-                        For Each line As String In arrayOutputDataHandler
+                    If Not outputLines Is Nothing AndAlso outputLines.Count > 0 Then
+                        For Each line As String In outputLines
                             If line.StartsWith("Audio Device") Then
                                 Dim splits As String() = line.Split(":".ToCharArray())
                                 If splits.Length >= 3 Then
@@ -927,7 +927,7 @@ Public Class CoreAudio
             Try
                 If Not String.IsNullOrEmpty(outLine.Data) Then
                     Dim line As String = outLine.Data.Trim()
-                    arrayOutputDataHandler.Add(line)
+                    outputLines.Add(line)
 
                     Log("[getWin7DefaultDeviceUseEndPointController]->[OutputDataHandler] => " & line)
                 End If
