@@ -865,52 +865,52 @@ Public Class CoreAudio
 
                 Using p As New Process
 
-                With p
-                    With .StartInfo
-                        .FileName = EndPointControllerName
-                        .UseShellExecute = False
-                        .RedirectStandardOutput = True
-                        .RedirectStandardError = True
-                        .CreateNoWindow = True
-                        .WorkingDirectory = Application.StartupPath
-                    End With
+                    With p
+                        With .StartInfo
+                            .FileName = EndPointControllerName
+                            .UseShellExecute = False
+                            .RedirectStandardOutput = True
+                            .RedirectStandardError = True
+                            .CreateNoWindow = True
+                            .WorkingDirectory = Application.StartupPath
+                        End With
 
-                    ' create a new ArrayList object that will hold the output 
-                    outputLines = ArrayList.Synchronized(New ArrayList)
-                    ' Standard output and standard error go into the same synchronised list, and
-                    ' lines from the two streams may interleave.
-                    AddHandler .OutputDataReceived, AddressOf OutputDataHandler
-                    AddHandler .ErrorDataReceived, AddressOf OutputDataHandler
+                        ' create a new ArrayList object that will hold the output 
+                        outputLines = ArrayList.Synchronized(New ArrayList)
+                        ' Standard output and standard error go into the same synchronised list, and
+                        ' lines from the two streams may interleave.
+                        AddHandler .OutputDataReceived, AddressOf OutputDataHandler
+                        AddHandler .ErrorDataReceived, AddressOf OutputDataHandler
 
-                    .Start()
+                        .Start()
 
-                    ' Begin asynchronous read operations on redirected streams.
-                    .BeginOutputReadLine()
-                    .BeginErrorReadLine()
+                        ' Begin asynchronous read operations on redirected streams.
+                        .BeginOutputReadLine()
+                        .BeginErrorReadLine()
 
-                    ' The parameterless WaitForExit also waits until the asynchronous readers
-                    ' reach end of stream, so every output line is already in the list when
-                    ' the loop below reads it.
-                    .WaitForExit()
+                        ' The parameterless WaitForExit also waits until the asynchronous readers
+                        ' reach end of stream, so every output line is already in the list when
+                        ' the loop below reads it.
+                        .WaitForExit()
 
-                    If Not outputLines Is Nothing AndAlso outputLines.Count > 0 Then
-                        For Each line As String In outputLines
-                            If line.StartsWith("Audio Device") Then
-                                Dim splits As String() = line.Split(":".ToCharArray())
-                                If splits.Length >= 3 Then
-                                    Dim dname As String = splits(2).Trim
-                                    If Not dname.Contains(ZenvitorAudioDevice) Then
-                                        Log("[getWin7DefaultDeviceUseEndPointController] return content => " & dname)
+                        If Not outputLines Is Nothing AndAlso outputLines.Count > 0 Then
+                            For Each line As String In outputLines
+                                If line.StartsWith("Audio Device") Then
+                                    Dim splits As String() = line.Split(":".ToCharArray())
+                                    If splits.Length >= 3 Then
+                                        Dim dname As String = splits(2).Trim
+                                        If Not dname.Contains(ZenvitorAudioDevice) Then
+                                            Log("[getWin7DefaultDeviceUseEndPointController] return content => " & dname)
 
-                                        Return dname
+                                            Return dname
+                                        End If
                                     End If
                                 End If
-                            End If
-                        Next
-                    Else
-                        Return ""
-                    End If
-                End With
+                            Next
+                        Else
+                            Return ""
+                        End If
+                    End With
                 End Using
 
 
